@@ -375,6 +375,10 @@ Public Class Display_Settings
 
             SetCheckBoxes()
 
+            'Refill the depth and rate lists for this display
+            BPPDisplay = ctrl_bpp
+            FrequencyDisplay = ctrl_Frequency
+
             'Update Positions
             SetPanelDisplayPositions()
 
