@@ -2,7 +2,6 @@
 # make example: starts the example on the sample layout (needs an X display; see README.md).
 export USER32_LAYOUT ?= $(CURDIR)/stubs/sample-layout.txt
 export LD_LIBRARY_PATH := $(CURDIR)/build$(if $(LD_LIBRARY_PATH),:$(LD_LIBRARY_PATH))
-export MONO_IOMAP := all
 RUNNER = $(or $(NUGET_PACKAGES),$(HOME)/.nuget/packages)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 
 build:

@@ -8,7 +8,7 @@ Public Class ctrlDisp
     Public Sub New(ByVal ScreenNumber As Integer, ByVal Attached As Boolean)
         Me.ScreenNumber = ScreenNumber
         m_Attached = Attached
-        SetStyle(ControlStyles.ResizeRedraw Or ControlStyles.OptimizedDoubleBuffer, True)
+        SetStyle(ControlStyles.ResizeRedraw, True)
     End Sub
 
     Public ReadOnly Property ScreenNumber As Integer

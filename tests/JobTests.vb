@@ -43,10 +43,9 @@ Public Class JobTests
         Return Combo.Items.Cast(Of String).ToArray
     End Function
 
-    Private Function Choose(Combo As ComboBox, Text As String) As ComboBox
+    Private Shared Sub Choose(Combo As ComboBox, Text As String)
         Combo.SelectedIndex = Combo.Items.IndexOf(Text)
-        Return Combo
-    End Function
+    End Sub
 
     <Fact>
     Public Sub Job01_ReadsEveryAdapterButMirrorAndVirtual()
