@@ -293,10 +293,10 @@ Public Class Display_Settings
 
             While WinAPI.EnumDisplayDevices(vbNullString, IDevNum, DispDev, 0) <> 0
                 ' The StateFlags value equals itself ORed with the primary bit only when that bit
-                ' is already set. The index counts every enumerated device, including those
-                ' InitializeDisplays skips, and falls back to 0 when none is primary.
+                ' is already set. The primary's index in Displays is returned, as devices that
+                ' InitializeDisplays skips are not in it; 0 when none is primary.
                 If DispDev.StateFlags = (DispDev.StateFlags Or WinAPI.Display_Device_Stateflags.DISPLAY_DEVICE_PRIMARY_DEVICE) Then
-                    Return IDevNum
+                    Return Array.FindIndex(m_Displays, Function(D) D.DeviceName = DispDev.DeviceName)
                 End If
 
                 IDevNum += 1
@@ -487,6 +487,8 @@ Public Class Display_Settings
             If ctrl_bpp.SelectedIndex = -1 AndAlso ctrl_bpp.Items.Count > 0 Then ctrl_bpp.SelectedIndex = 0
             ctrl_bpp.ResumeLayout()
         End If
+        'Refill the rate list for the new size
+        FrequencyDisplay = ctrl_Frequency
         SetPanelDisplayPositions()
         RaiseEvent Display_SizeChanged(sender, e)
     End Sub

@@ -146,6 +146,8 @@ Public Class JobTests
         Assert.Equal(New Point(1024, 0), Settings.Displays(1).Location)
         Assert.Equal({"16 bit", "32 bit"}, Items(BppCombo))
         Assert.Equal("32 bit", BppCombo.Text)
+        'The depth stays, the rate combo is refilled for the new size
+        Assert.Equal({"60 Htz"}, Items(FrequencyCombo))
         Assert.True(Raised)
     End Sub
 
