@@ -417,22 +417,22 @@ Public Class Display_Settings
         Dim Displs As New List(Of Display)
 
         'Set all the Displays
-        Dim Prim As New WinAPI.DISPLAY_DEVICE
+        Dim Adapter As New WinAPI.DISPLAY_DEVICE
         Dim Index As Integer = 0
-        Prim.cb = Marshal.SizeOf(Prim)
+        Adapter.cb = Marshal.SizeOf(Adapter)
 
         'Make sure we do not get all of them
-        While WinAPI.EnumDisplayDevices(vbNullString, Index, Prim, 0) <> 0
+        While WinAPI.EnumDisplayDevices(vbNullString, Index, Adapter, 0) <> 0
             ' A device is skipped only when its StateFlags equal the mirroring flag exactly, or
             ' when its name contains "DISPLAYV" in any case.
-            If (Prim.StateFlags = WinAPI.Display_Device_Stateflags.DISPLAY_DEVICE_MIRRORING_DRIVER) = False And Prim.DeviceName.ToUpper.Contains("DISPLAYV") = False Then
-                Dim LargestMonitor As New WinAPI.DISPLAY_DEVICE
-                LargestMonitor.cb = Marshal.SizeOf(LargestMonitor)
+            If (Adapter.StateFlags = WinAPI.Display_Device_Stateflags.DISPLAY_DEVICE_MIRRORING_DRIVER) = False And Adapter.DeviceName.ToUpper.Contains("DISPLAYV") = False Then
+                Dim Monitor As New WinAPI.DISPLAY_DEVICE
+                Monitor.cb = Marshal.SizeOf(Monitor)
                 ' Only the first monitor on each adapter is read. The return value is not checked,
                 ' so with no monitor the structure keeps just cb set.
-                WinAPI.EnumDisplayDevices(Prim.DeviceName, 0, LargestMonitor, 0)
+                WinAPI.EnumDisplayDevices(Adapter.DeviceName, 0, Monitor, 0)
 
-                Dim Disp As New Display(Prim, LargestMonitor)
+                Dim Disp As New Display(Adapter, Monitor)
                 Displs.Add(Disp)
 
                 AddHandler Disp.AttachedChanged, AddressOf Disp_AttachedChanged
@@ -693,7 +693,7 @@ Public Class Display_Settings
                 Dm.dmPosition.x = 0
                 Dm.dmPosition.y = 0
                 Dim Result As WinAPI.DisplaySetting_Results = WinAPI.ChangeDisplaySettingsEx(Monitor.DeviceName, Dm, 0, WinAPI.DeviceFlags.CDS_UPDATEREGISTRY Or WinAPI.DeviceFlags.CDS_NORESET, 0)
-                RaiseEvent DebugMSG(" -UpdateSettings \ NotAttached \ Device= " & Monitor.DeviceName.ToString & " " & Result.ToString)
+                RaiseEvent DebugMSG(" -UpdateSettings \ NotAttached \ Device= " & Monitor.DeviceName & " " & Result.ToString)
             Else
                 Dm.dmFields = WinAPI.DEVMODE_Flags.DM_PELSWIDTH Or WinAPI.DEVMODE_Flags.DM_PELSHEIGHT Or WinAPI.DEVMODE_Flags.DM_POSITION Or WinAPI.DEVMODE_Flags.DM_BITSPERPEL Or WinAPI.DEVMODE_Flags.DM_DISPLAYFREQUENCY Or WinAPI.DEVMODE_Flags.DM_DISPLAYFLAGS
 
@@ -751,27 +751,25 @@ Public Class Display_Settings
     Public Sub SetPrimaryDisplay(ByVal OldPrimary As String, ByVal NewPrimary As String)
         'Step 1
         Dim Result As WinAPI.DisplaySetting_Results = WinAPI.DisplaySetting_Results.DISP_CHANGE_SUCCESSFUL
-        Dim NewSmall = NewDevMode()
-        WinAPI.EnumDisplaySettings(NewPrimary, WinAPI.EnumDisplaySettingsConst.ENUM_REGISTRY_SETTINGS, NewSmall)
-        Dim OldBig = NewDevMode()
-        OldBig.dmFields = WinAPI.DEVMODE_Flags.DM_POSITION
+        Dim NewPrimaryMode = NewDevMode()
+        WinAPI.EnumDisplaySettings(NewPrimary, WinAPI.EnumDisplaySettingsConst.ENUM_REGISTRY_SETTINGS, NewPrimaryMode)
+        Dim OldPrimaryPosition = NewDevMode()
+        OldPrimaryPosition.dmFields = WinAPI.DEVMODE_Flags.DM_POSITION
         ' The old primary moves right by the new primary's registry width. Example: a new primary
         ' 1920 wide puts the old one at (1920, 0).
-        OldBig.dmPosition.x = NewSmall.dmPelsWidth
-        OldBig.dmPosition.y = 0
-        Result = WinAPI.ChangeDisplaySettingsEx(OldPrimary, OldBig, 0, WinAPI.DeviceFlags.CDS_NORESET Or WinAPI.DeviceFlags.CDS_UPDATEREGISTRY, 0)
+        OldPrimaryPosition.dmPosition.x = NewPrimaryMode.dmPelsWidth
+        OldPrimaryPosition.dmPosition.y = 0
+        Result = WinAPI.ChangeDisplaySettingsEx(OldPrimary, OldPrimaryPosition, 0, WinAPI.DeviceFlags.CDS_NORESET Or WinAPI.DeviceFlags.CDS_UPDATEREGISTRY, 0)
         Console.WriteLine(Result.ToString)
-        RaiseEvent DebugMSG(" -SetPrimaryDisplayDM1(" & NewSmall.dmPelsWidth.ToString & " ,0) " & Result.ToString)
+        RaiseEvent DebugMSG(" -SetPrimaryDisplayDM1(" & NewPrimaryMode.dmPelsWidth.ToString & " ,0) " & Result.ToString)
         'Then second
-        Dim NewBig = NewDevMode()
-        WinAPI.EnumDisplaySettings(NewPrimary, WinAPI.EnumDisplaySettingsConst.ENUM_REGISTRY_SETTINGS, NewBig)
-        Dim OldSmall = NewDevMode()
-        OldSmall.dmFields = WinAPI.DEVMODE_Flags.DM_POSITION
-        OldSmall.dmPosition.x = 0
-        OldSmall.dmPosition.y = 0
+        Dim NewPrimaryPosition = NewDevMode()
+        NewPrimaryPosition.dmFields = WinAPI.DEVMODE_Flags.DM_POSITION
+        NewPrimaryPosition.dmPosition.x = 0
+        NewPrimaryPosition.dmPosition.y = 0
         ' The new primary goes to (0, 0) with CDS_SET_PRIMARY, so it takes the origin the old
         ' primary left.
-        Result = WinAPI.ChangeDisplaySettingsEx(NewPrimary, OldSmall, 0, WinAPI.DeviceFlags.CDS_NORESET Or WinAPI.DeviceFlags.CDS_UPDATEREGISTRY Or WinAPI.DeviceFlags.CDS_SET_PRIMARY, 0)
+        Result = WinAPI.ChangeDisplaySettingsEx(NewPrimary, NewPrimaryPosition, 0, WinAPI.DeviceFlags.CDS_NORESET Or WinAPI.DeviceFlags.CDS_UPDATEREGISTRY Or WinAPI.DeviceFlags.CDS_SET_PRIMARY, 0)
         Console.WriteLine(Result.ToString)
         RaiseEvent DebugMSG(" -SetPrimaryDisplayDm2(0,0) " & Result.ToString)
         Dim Dm3 = NewDevMode()
@@ -794,8 +792,8 @@ Public Class Display_Settings
     ''' </summary>
     Public Function NewDevMode() As WinAPI.DEVMODE
         Dim Ret As New WinAPI.DEVMODE
-        Ret.dmDeviceName = New [String](New [Char](32 - 1) {})
-        Ret.dmFormName = New [String](New [Char](32 - 1) {})
+        Ret.dmDeviceName = New String(New Char(31) {})
+        Ret.dmFormName = New String(New Char(31) {})
         Ret.dmSize = CShort(Marshal.SizeOf(Ret))
         Return Ret
     End Function
