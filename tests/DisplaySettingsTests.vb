@@ -1,9 +1,9 @@
 ''' <summary>
-''' One test a job of JOBS.md, then the rules they rest on. Each test gets the stand-in of
-''' stubs/user32 fresh on its own copy of layout.txt, and a form's controls bound as a form binds
-''' them.
+''' One test for each thing the component does for a form, then the rules it rests on. Each test
+''' gets the stand-in of stubs/user32 fresh on its own copy of layout.txt, and a form's controls
+''' bound as a form binds them.
 ''' </summary>
-Public Class JobTests
+Public Class DisplaySettingsTests
     Private Settings As Display_Settings
     Private ReadOnly Panel As New Panel With {.Size = New Size(400, 300)}
     Private ReadOnly DisplayCombo As New ComboBox
@@ -48,7 +48,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job01_ReadsEveryAdapterButMirrorAndVirtual()
+    Public Sub ReadsEveryAdapterButMirrorAndVirtual()
         Dim Container As New ComponentModel.Container
         Dim S As New Display_Settings(Container)
         Assert.Same(S, Container.Components(0))
@@ -71,7 +71,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job02_ModeListsFollowSizeAndDepth()
+    Public Sub ModeListsFollowSizeAndDepth()
         Dim S As New Display_Settings()
         Dim Raised As Integer = 0
         AddHandler S.DisplayCapacitiesChanged, Sub() Raised += 1
@@ -90,7 +90,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job03_ChoosingADisplaySelectsItEverywhere()
+    Public Sub ChoosingADisplaySelectsItEverywhere()
         Bind()
         Dim Raised As Integer = 0
         AddHandler Settings.SelectedIndexChanged, Sub() Raised += 1
@@ -118,7 +118,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job04_PanelDrawsTheLayout()
+    Public Sub PanelDrawsTheLayout()
         Bind()
         Assert.Equal(3, Panel.Controls.Count)
         'Display 0's right edge sits at the panel's centre, the tallest display centred in height
@@ -136,7 +136,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job05_TrackbarSetsTheResolution()
+    Public Sub TrackbarSetsTheResolution()
         Bind()
         Dim Raised As Boolean = False
         AddHandler Settings.Display_SizeChanged, Sub() Raised = True
@@ -152,7 +152,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job06_DepthComboSetsDepthAndRefillsRates()
+    Public Sub DepthComboSetsDepthAndRefillsRates()
         Bind()
         Choose(FrequencyCombo, "75 Htz")
         Dim Raised As Boolean = False
@@ -166,7 +166,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job07_RateComboSetsTheRefreshRate()
+    Public Sub RateComboSetsTheRefreshRate()
         Bind()
         Dim Raised As Boolean = False
         AddHandler Settings.Display_FrequencyChanged, Sub() Raised = True
@@ -176,7 +176,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job08_PrimaryBoxMakesTheOnlyPrimary()
+    Public Sub PrimaryBoxMakesTheOnlyPrimary()
         Bind()
         Dim Raised As Boolean = False
         AddHandler Settings.Display_PrimaryChanged, Sub() Raised = True
@@ -189,7 +189,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job09_AttachedBoxAttachesAndDetaches()
+    Public Sub AttachedBoxAttachesAndDetaches()
         Bind()
         Dim Raised As New List(Of String)
         AddHandler Settings.Display_AttachedChanged, Sub() Raised.Add("attached")
@@ -205,7 +205,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_UpdateSettingsAppliesAndReadsBack()
+    Public Sub UpdateSettingsAppliesAndReadsBack()
         Bind()
         DisplayCombo.SelectedIndex = 1
         SizeBar.Value = 1
@@ -224,7 +224,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_SetPrimaryDisplaySwapsThePrimary()
+    Public Sub SetPrimaryDisplaySwapsThePrimary()
         Dim S As New Display_Settings()
         S.SetPrimaryDisplay("\\.\DISPLAY1", "\\.\DISPLAY2")
         S.InitializeDisplays()
@@ -233,7 +233,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job12_ToolboxBitmapIsInTheAssembly()
+    Public Sub ToolboxBitmapIsInTheAssembly()
         Dim Image As Image = New ToolboxBitmapAttribute(GetType(Display_Settings), "DualDisplay").GetImage(GetType(Display_Settings))
         Assert.Equal(New Size(16, 16), Image.Size)
     End Sub
